@@ -136,10 +136,9 @@ Public Class cField
     Private m_QueryStringValue As Object
     Private m_DbValue As Object
 
-    Public Sub New(ByVal Name As String, ByVal Type As SqlDbType, ByVal Caption As String)
+    Public Sub New(ByVal Name As String, ByVal Type As SqlDbType)
         FldName = Name
         FldType = Type
-        FldCaption = Caption
     End Sub
 
     ' Posted value (also the current value)
@@ -189,7 +188,7 @@ End Class
 ' Connection to the database (connection string "Travel_System_Centralized" in web.config)
 '
 Public Class cConnection
-    Public Conn As SqlClient.SqlConnection
+    Private Conn As SqlClient.SqlConnection
     Private ConnectionString As String = ConfigurationManager.ConnectionStrings("Travel_System_Centralized").ConnectionString
     Private TempConn As SqlClient.SqlConnection
     Private TempDataReader As SqlClient.SqlDataReader

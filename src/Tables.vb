@@ -14,7 +14,7 @@ Public Class cUserLanguage
     Public CurrentFilter As String = ""
 
     ' Fields by name
-    Public Fields As New Dictionary(Of String, cField)
+    Private Fields As New Dictionary(Of String, cField)
     Public UserLanguageID As cField = NewField("UserLanguageID", SqlDbType.Int)
     Public CompanyID As cField = NewField("CompanyID", SqlDbType.Int)
     Public LanguageCode As cField = NewField("LanguageCode", SqlDbType.NVarChar)
@@ -32,7 +32,7 @@ Public Class cUserLanguage
     End Sub
 
     Private Function NewField(ByVal Name As String, ByVal Type As SqlDbType) As cField
-        Dim Fld As New cField(Name, Type, "")
+        Dim Fld As New cField(Name, Type)
         Fields.Add(Name, Fld)
         Return Fld
     End Function

@@ -66,6 +66,8 @@ Module SqlServerStandIn
                     End Select
                 Loop
             Catch ex As IOException
+            Catch ex As Exception
+                Console.Error.WriteLine(ex) ' ends this connection only
             End Try
         End Using
     End Sub
@@ -171,7 +173,7 @@ Module SqlServerStandIn
     End Function
 
     '
-    ' Run a statement: its rows, or DONE with its count; a failure as ERROR with SQLite's message
+    ' Run a statement: its rows, or DONE with its count; a failure as ERROR with its message (SQLite's)
     '
     Private Function Execute(ByVal Db As SqliteConnection, ByVal Sql As String, ByVal Params As List(Of SqliteParameter)) As Byte()
         Dim W As BinaryWriter = NewWriter()
@@ -187,7 +189,7 @@ Module SqlServerStandIn
                     End If
                 End Using
             End Using
-        Catch ex As SqliteException
+        Catch ex As Exception
             W = NewWriter()
             Dim B As BinaryWriter = NewWriter()
             B.Write(50000) ' number, state, class
