@@ -43,15 +43,11 @@ Public Class UserLanguageadd
         Inherits AspNetMakerPage
         Implements IDisposable
 
-        Private RsWrk As ArrayList
         Private drWrk As System.Data.Common.DbDataReader
         Private sSqlWrk As String
         Private sWhereWrk As String
         Private sFilterWrk As String
-        Private arwrk() As String
         Private alwrk As ArrayList
-        Private odwrk As System.Collections.Specialized.OrderedDictionary
-        Private armultiwrk() As String
 
         Public PageHeader As String = ""
         Public PageFooter As String = ""
@@ -853,9 +849,6 @@ Public Class UserLanguageadd
         Public Function AddRow(ByVal RsOld As System.Collections.Specialized.OrderedDictionary) As Boolean
             Dim bInsertRow As Boolean = False
             Dim RsNew As System.Collections.Specialized.OrderedDictionary = New System.Collections.Specialized.OrderedDictionary()
-            Dim sFilter As String = ""
-            Dim RsChk As SqlClient.SqlDataReader = Nothing
-            Dim sSql As String
             Try
 
                 ' Field CompanyID
