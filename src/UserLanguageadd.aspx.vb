@@ -578,7 +578,7 @@ Public Class UserLanguageadd
 
                 ' CompanyID
                 If ew_NotEmpty(UserLanguage.CompanyID.CurrentValue) Then
-                    sFilterWrk = "[CompanyID] = " & LookupKeyValue(UserLanguage.CompanyID.CurrentValue) & ""
+                    sFilterWrk = "[CompanyID] = " & LookupKeyValue(UserLanguage.CompanyID.CurrentValue)
                     sSqlWrk = "SELECT [Name_Unused] FROM [dbo].[Company]"
                     sWhereWrk = ""
                     ' Both the display lookup and the pick-list lookup only consider companies
@@ -614,7 +614,7 @@ Public Class UserLanguageadd
 
                 ' UserID
                 If ew_NotEmpty(UserLanguage.UserID.CurrentValue) Then
-                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID.CurrentValue) & ""
+                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID.CurrentValue)
                     sSqlWrk = "SELECT [FullName] FROM [dbo].[Users]"
                     sWhereWrk = ""
                     If sFilterWrk <> "" Then
@@ -637,7 +637,7 @@ Public Class UserLanguageadd
 
                 ' UserID_Add
                 If ew_NotEmpty(UserLanguage.UserID_Add.CurrentValue) Then
-                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID_Add.CurrentValue) & ""
+                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID_Add.CurrentValue)
                     sSqlWrk = "SELECT [FullName] FROM [dbo].[Users]"
                     sWhereWrk = ""
                     If sFilterWrk <> "" Then
@@ -664,7 +664,7 @@ Public Class UserLanguageadd
 
                 ' UserID_Edit
                 If ew_NotEmpty(UserLanguage.UserID_Edit.CurrentValue) Then
-                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID_Edit.CurrentValue) & ""
+                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID_Edit.CurrentValue)
                     sSqlWrk = "SELECT [FullName] FROM [dbo].[Users]"
                     sWhereWrk = ""
                     If sFilterWrk <> "" Then
@@ -722,7 +722,7 @@ Public Class UserLanguageadd
                     ' placeholder. Otherwise it holds just the row for the current company.
                     sFilterWrk = "0=1"
                 Else
-                    sFilterWrk = "[CompanyID] = " & LookupKeyValue(UserLanguage.CompanyID.CurrentValue) & ""
+                    sFilterWrk = "[CompanyID] = " & LookupKeyValue(UserLanguage.CompanyID.CurrentValue)
                 End If
                 sSqlWrk = "SELECT [CompanyID], [Name_Unused] AS [DispFld], '' AS [Disp2Fld], '' AS [Disp3Fld], '' AS [Disp4Fld], '' AS [SelectFilterFld] FROM [dbo].[Company]"
                 sWhereWrk = ""
@@ -754,7 +754,7 @@ Public Class UserLanguageadd
                 If Convert.ToString(UserLanguage.UserID.CurrentValue) = "" Then
                     sFilterWrk = "0=1"
                 Else
-                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID.CurrentValue) & ""
+                    sFilterWrk = "[UserID] = " & LookupKeyValue(UserLanguage.UserID.CurrentValue)
                 End If
                 sSqlWrk = "SELECT [UserID], [FullName] AS [DispFld], '' AS [Disp2Fld], '' AS [Disp3Fld], '' AS [Disp4Fld], [CompanyID] AS [SelectFilterFld] FROM [dbo].[Users]"
                 sWhereWrk = ""
